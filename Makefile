@@ -12,7 +12,7 @@ build:
 test: build
 	dotnet build -v q --nologo tests/QDC.Tests.vbproj
 	cp $(OUT)/*.so $(TEST_OUT)/
-	cd $(TEST_OUT) && MONO_IOMAP=all xvfb-run -a mono $(XUNIT) QDC.Tests.dll -parallel none -noshadow
+	cd $(TEST_OUT) && MONO_IOMAP=all timeout 1200 xvfb-run -a mono $(XUNIT) QDC.Tests.dll -parallel none -noshadow -verbose
 
 run: build
 	MONO_IOMAP=all mono $(OUT)/QDC.exe

@@ -69,7 +69,7 @@ Friend Class Answers
     ''' <summary>Types the paths into a file dialog's name box, then Open or Save.</summary>
     Public Shared Function Pick(ParamArray paths() As String) As Func(Of Form, Boolean)
         Return Function(f)
-                   Dim box = Find(Of ComboBox)(f, Function(c) True)
+                   Dim box = Find(Of ComboBox)(f, Function(c) c.GetType() Is GetType(ComboBox) AndAlso c.DropDownStyle = ComboBoxStyle.DropDown)
                    If box Is Nothing Then Return False
                    box.Text = If(paths.Length = 1, paths(0), String.Join(" ", paths.Select(Function(p) """" & p & """")))
                    Return Press("Open")(f) OrElse Press("Save")(f)
