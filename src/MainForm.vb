@@ -590,11 +590,12 @@ Public Class MainForm
                     hexsize += Convert.ToByte(txt.Substring(X, 2), 16)
                     ' The record's own checksum byte is added last, so a correct record sums to a
                     ' multiple of 256. Example ":0300300002337A1E": 03+00+30+00+02+33+7A+1E =
-                    ' 0x100, and 256 Mod 256 = 0.
+                    ' 0x100, and 256 Mod 256 = 0. The first bad record ends the scan.
                     If hexsize Mod 256 = 0 Then
                         chksum = True
                     Else
                         chksum = False
+                        Exit For
                     End If
                     cmdsize += readsize
                 End If
@@ -812,9 +813,11 @@ Public Class MainForm
                 End If
             End If
         Next
-        ' The last pending block is written here, trimmed for the same length rule.
-        ReDim Preserve FlashData(FlashDataPos - 1)
-        result = WriteFirmBlock(startAddress, FlashData, FlashDataPos)
+        ' The last pending block, if any, is written here, trimmed for the same length rule.
+        If FlashDataPos > 0 Then
+            ReDim Preserve FlashData(FlashDataPos - 1)
+            result = WriteFirmBlock(startAddress, FlashData, FlashDataPos)
+        End If
         If result <> 0 Then
             AddLog("Firmware Write Error occured")
             MessageBox.Show("書き込み中にエラーが発生しました" & vbNewLine & "AVRをリセットします", "エラー", MessageBoxButtons.OK, MessageBoxIcon.Error)
