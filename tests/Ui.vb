@@ -7,16 +7,15 @@
 Friend Class Answers
     Implements IDisposable
 
-    Private ReadOnly Steps As New Queue(Of Func(Of Form, Boolean))
+    Private ReadOnly Steps As New List(Of Func(Of Form, Boolean))
+    Private Current As Integer
     Private ReadOnly Ticker As New Timer With {.Interval = 50}
     Private ReadOnly Deadline As Date = Date.Now.AddSeconds(60)
     Public ReadOnly Titles As New List(Of String)
     Private ReadOnly Unexpected As New List(Of String)
 
     Public Sub New(ParamArray answers() As Func(Of Form, Boolean))
-        For Each answer In answers
-            Steps.Enqueue(answer)
-        Next
+        Steps.AddRange(answers)
         AddHandler Ticker.Tick, AddressOf Tick
         Ticker.Start()
     End Sub
@@ -25,18 +24,20 @@ Friend Class Answers
         Dim top As Form = Application.OpenForms.Cast(Of Form)().LastOrDefault(Function(f) f.Modal AndAlso f.Visible)
         If top Is Nothing Then
             Return
-        ElseIf Steps.Count = 0 OrElse Date.Now > Deadline Then
+        ElseIf Current = Steps.Count OrElse Date.Now > Deadline Then
             Unexpected.Add(top.Text)
             top.Close()
-        ElseIf Steps.Peek()(top) Then
-            Titles.Add(top.Text)
-            Steps.Dequeue()
+        Else
+            If Steps(Current)(top) Then
+                Titles.Add(top.Text)
+                Current += 1
+            End If
         End If
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Ticker.Dispose()
-        Assert.Empty(Steps)
+        Assert.Equal(Steps.Count, Current)
         Assert.Empty(Unexpected)
     End Sub
 
@@ -52,7 +53,8 @@ Friend Class Answers
     Public Shared Function Press(text As String) As Func(Of Form, Boolean)
         Return Function(f)
                    Dim b = Find(Of Button)(f, Function(c) c.Enabled AndAlso c.Text.Replace("&", "") = text)
-                   If b IsNot Nothing Then b.PerformClick()
+                   ' Clicked from the message loop, so that a modal form it opens does not stop the timer.
+                   If b IsNot Nothing Then f.BeginInvoke(New MethodInvoker(AddressOf b.PerformClick))
                    Return b IsNot Nothing
                End Function
     End Function
@@ -73,6 +75,14 @@ Friend Class Answers
                    If box Is Nothing Then Return False
                    box.Text = If(paths.Length = 1, paths(0), String.Join(" ", paths.Select(Function(p) """" & p & """")))
                    Return Press("Open")(f) OrElse Press("Save")(f)
+               End Function
+    End Function
+
+    ''' <summary>Closes the form.</summary>
+    Public Shared Function CloseIt() As Func(Of Form, Boolean)
+        Return Function(f)
+                   f.Close()
+                   Return True
                End Function
     End Function
 
