@@ -86,16 +86,10 @@ Public Class BoardTests
         End Using
         Assert.Contains("Canceled WriteMode", Log)
         Assert.Equal({CByte(1)}, File.ReadAllBytes(disk))
-        ' The board took the cancel byte and answers the next command.
-        Main.Reset.PerformClick()
-        Using Dialogs(Answers.Press("No"), Answers.Press("OK"))
-            Main.Format.PerformClick()
-        End Using
-        Assert.Contains("Canceled FormatMode", Log)
     End Sub
 
     <Fact>
-    Public Sub FormatDiskLeavesABlankImage()
+    Public Sub FormatDiskLeavesABlankImageUnlessCancelled()
         Dim disk = Me.Disk({1})
         InitBoard("MZ")
         Using Dialogs(Answers.Press("Yes"))
@@ -105,6 +99,12 @@ Public Class BoardTests
         Assert.Equal(557701, blank.Length)
         Assert.True(blank.Skip(4).Take(blank.Length - 8).All(Function(b) b = 25))
         Assert.Contains("Format disk complete", Log)
+        File.Delete(disk)
+        Using Dialogs(Answers.Press("No"), Answers.Press("OK"))
+            Main.Format.PerformClick()
+        End Using
+        Assert.Contains("Canceled FormatMode", Log)
+        Assert.False(File.Exists(disk))
     End Sub
 
     <Fact>
