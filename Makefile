@@ -3,7 +3,7 @@
 OUT := src/bin/Debug/net48
 TEST_OUT := tests/bin/Debug/net48
 XUNIT := $(HOME)/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe
-STUBS := ftd2xx kernel32 user32
+STUBS := ftd2xx kernel32
 
 build:
 	dotnet build -v q --nologo src/QDC.vbproj

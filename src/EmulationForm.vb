@@ -246,13 +246,11 @@ loop1:
                     MainForm.AddLog("Wait signal")
                     'ターゲットからコマンドが来るまで待機
                     BackgroundWorker1.RunWorkerAsync()
-                    ' The worker only polls the device. This thread pumps messages only when
-                    ' GetInputState reports pending input, so button clicks and closing are
-                    ' handled here while waiting.
+                    ' The worker only polls the device. This thread pumps messages on every pass,
+                    ' so button clicks, closing and the worker's completion, which clears IsBusy,
+                    ' are handled here while waiting.
                     Do
-                        If GetInputState() <> 0 Then
-                            System.Windows.Forms.Application.DoEvents()
-                        End If
+                        System.Windows.Forms.Application.DoEvents()
                     Loop Until BackgroundWorker1.IsBusy() = False
                     ' The worker sets exit_status when it is cancelled, which FormClosing does
                     ' after a Close. The second Close then passes straight through FormClosing.
@@ -378,9 +376,9 @@ loop1:
         Do
             D2XX_Unit_NET.FT_Status = D2XX_Unit_NET.FT_GetQueueStatus(D2XX_Unit_NET.FT_Handle, D2XX_Unit_NET.FT_RxQ_Bytes)
             If D2XX_Unit_NET.FT_Status <> 0 Then
-                'USB通信不良
-                MainForm.AddLog("OpenByIndex Failed")
-                CommonError("OpenByIndexでデバイスを開けません")
+                'USB通信不良 (the log and the form belong to the UI thread)
+                Me.Invoke(Sub() MainForm.AddLog("OpenByIndex Failed"))
+                Me.Invoke(Sub() CommonError("OpenByIndexでデバイスを開けません"))
                 Exit Sub
             End If
 
@@ -701,8 +699,9 @@ loop1:
                 MainForm.AddLog("Canceled ")
                 Exit Sub
             End If
-        Catch
-            MainForm.AddLog("Canceled ")
+        Catch ex As Exception
+            MainForm.AddLog("Cannot make Blank Disk image : " + ex.Message)
+            MessageBox.Show("ファイルを作成できません" & ControlChars.CrLf & ex.Message, "エラー", MessageBoxButtons.OK, MessageBoxIcon.Error)
             Exit Sub
         End Try
 
@@ -754,7 +753,8 @@ loop1:
         Dim insert_point As Integer
         Dim startpointer As UInt32
         ' The first four buffered bytes are the write offset, read in the machine's byte order and
-        ' counted from just past the four-byte head.
+        ' counted from just past the four-byte head. They may come in a later transfer.
+        If Not WaitRxBuffer(4) Then Exit Sub
         startpointer = BitConverter.ToInt32(RxBuffer.ToArray(), 0)
         RxBuffer.RemoveRange(0, 4)
         emu_data.pointer += startpointer
@@ -762,8 +762,8 @@ loop1:
         insert_point = RxBuffer.IndexOf(&H0)
         If Not insert_point = -1 Then
             ' The end mark is the four bytes 00 00 00 FF. Only a zero byte can start it, so the
-            ' search steps from one zero to the next.
-            Do Until BitConverter.ToInt32(RxBuffer.ToArray(), insert_point) = &HFF000000
+            ' search steps from one zero to the next, waiting for the three bytes after it.
+            Do Until WaitRxBuffer(insert_point + 4) AndAlso BitConverter.ToInt32(RxBuffer.ToArray(), insert_point) = &HFF000000
                 insert_point = RxBuffer.IndexOf(&H0, insert_point + 1)
                 If insert_point = -1 Then
                     Exit Do
@@ -782,9 +782,9 @@ loop1:
                 Exit Sub
             End If
         End If
-        ' Without an end mark, the buffered bytes are copied at the offset and the buffer is
-        ' cleared afterwards.
-        If RxBuffer.Count + startpointer - 4 > emu_data.data.Length Then
+        ' Without an end mark, the buffered bytes are copied at the offset, up to the image's own
+        ' end mark, and the buffer is cleared afterwards.
+        If emu_data.pointer + RxBuffer.Count > emu_data.data.Length - 4 Then
             System.Buffer.BlockCopy(RxBuffer.ToArray, 0, emu_data.data, emu_data.pointer, emu_data.data.Length - emu_data.pointer - 4)
         Else
             '最後をフレームにコピー
@@ -793,6 +793,17 @@ loop1:
 
         RxBuffer.Clear()
     End Sub
+
+    ''' <summary>
+    ''' Reads from the device until RxBuffer holds count bytes, as one message may come in more
+    ''' than one transfer. False when the device fails first.
+    ''' </summary>
+    Private Function WaitRxBuffer(ByVal count As Integer) As Boolean
+        Do While RxBuffer.Count < count And D2XX_Unit_NET.FT_Status = 0
+            CheckRxBuffer()
+        Loop
+        Return RxBuffer.Count >= count
+    End Function
 
     ''' <summary>
     ''' 指定したQueueの一番古いデータを取得する。

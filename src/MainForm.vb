@@ -150,8 +150,8 @@ Public Class MainForm
     Private Sub Form1_Closing(ByVal Sender As Object, ByVal e As System.EventArgs) Handles Me.FormClosing
 
         Dim filename As String = System.IO.Directory.GetCurrentDirectory & "\qdc.ini"
-        ' The handle is closed only when DeviceInit was set.
-        If DeviceInit Then
+        ' The handle is closed whenever Init opened it.
+        If FT_Handle <> IntPtr.Zero Then
             FT_Status = FT_Close(FT_Handle)
             If FT_Status = FT_OK Then
                 AddLog("Closed FT232H")
@@ -230,6 +230,8 @@ Public Class MainForm
             Return
         End If
 
+        ' A handle left open by an Init that failed is closed before the device is opened again.
+        If FT_Handle <> IntPtr.Zero Then FT_Close(FT_Handle)
         FT_Status = FT_OpenByIndex(FT232H_Positon, FT_Handle)
         If FT_Status <> FT_OK Then
             AddLog("OpenByIndex Failed")
@@ -247,9 +249,8 @@ Public Class MainForm
         AddLog("Select Target Device")
         Dim TargetForm As TargetSelectForm = New TargetSelectForm()
         ' Target is shared and starts as FDS. Its value after the dialog is what every mode sends.
-        If TargetForm.ShowDialog(Me) = OK Then
-            TargetForm.Dispose()
-        End If
+        TargetForm.ShowDialog(Me)
+        TargetForm.Dispose()
         If Target = FDS Then
             AddLog("Target Device is selected to FDS")
         ElseIf Target = MZ Then
@@ -321,8 +322,11 @@ Public Class MainForm
         ' Button_Config then keeps Init disabled.
         DeviceInit = True
         AddLog("QDC firmware version : " & System.Text.Encoding.ASCII.GetString(ReceiveBuffer))
-        ' The controller returns four ASCII characters, for example "1.01", which parse as 1.01D.
-        Return Convert.ToDecimal(System.Text.Encoding.ASCII.GetString(ReceiveBuffer))
+        ' The controller returns four ASCII characters, for example "1.01", which parse as 1.01D in
+        ' any culture. Characters that are no number give 0, like a failed exchange.
+        Dim version As Decimal
+        Decimal.TryParse(System.Text.Encoding.ASCII.GetString(ReceiveBuffer), Globalization.NumberStyles.Number, Globalization.CultureInfo.InvariantCulture, version)
+        Return version
     End Function
 
     ''' <summary>
@@ -397,13 +401,13 @@ Public Class MainForm
             All_Button_Enable()
             Return
         End If
-        ' There is no retry limit. The one-byte read repeats until it completes with no error and
-        ' no timeout, and it blocks the UI thread for as long as the controller takes.
+        ' There is no retry limit. The one-byte read repeats while it times out, until the status
+        ' or a driver error comes, and it blocks the UI thread for as long as the controller takes.
         Do
             Timeout = False
             Receive_Data_Bytes(Receive_Command)
-        Loop While Not FT_Status = FT_OK Or Timeout
-        If Receive_Command(0) <> Result.OK Then
+        Loop While FT_Status = FT_OK And Timeout
+        If FT_Status <> FT_OK Or Receive_Command(0) <> Result.OK Then
             AddLog("CommandError occured")
             CommLostError("コマンドが拒否されました")
             Return
@@ -623,6 +627,8 @@ Public Class MainForm
             GoTo endUpFW
         End If
 
+        ' From here the flash holds no firmware until the update completes.
+        firmware_ver = Nothing
         Receive_Data_Bytes(Receive_Command)
         If FT_Status <> FT_OK Then
             AddLog("ReceiveCommandError occured")
@@ -842,8 +848,8 @@ Public Class MainForm
 endUpFW:
         Reset_AVR()
 _endUpFW:
-        ' On every error path firmware_ver keeps the value it had before the update. So a failed
-        ' update that follows a good version check still re-enables every button.
+        ' An error before the erase keeps firmware_ver from before the update, so every button
+        ' comes back; after the erase it is cleared, and only the update path comes back.
         If firmware_ver <> FirmwareVer Then
             Init_Enabled = False
             UpFW_Enabled = True
@@ -1233,8 +1239,8 @@ _endUpFW:
         Do
             Timeout = False
             Receive_Data_Bytes(Receive_Command)
-        Loop While Not FT_Status = FT_OK Or Timeout
-        If Receive_Command(0) <> Result.OK Then
+        Loop While FT_Status = FT_OK And Timeout
+        If FT_Status <> FT_OK Or Receive_Command(0) <> Result.OK Then
             AddLog("Command rejected")
             CommLostError("コマンドが拒否されました")
             Return
@@ -1328,12 +1334,12 @@ _endUpFW:
         End If
 
         ' The first wait is for the controller accepting the format; the second, below, returns
-        ' only when formatting ends. Neither has a retry limit.
+        ' only when formatting ends. Neither has a retry limit; a driver error ends either.
         Do
             Timeout = False
             Receive_Data_Bytes(Receive_Command)
-        Loop While Not FT_Status = FT_OK Or Timeout
-        If Receive_Command(0) <> Result.OK Then
+        Loop While FT_Status = FT_OK And Timeout
+        If FT_Status <> FT_OK Or Receive_Command(0) <> Result.OK Then
             AddLog("Command rejected")
             CommLostError("コマンドが拒否されました")
             Return
@@ -1343,9 +1349,9 @@ _endUpFW:
         Do
             Timeout = False
             Receive_Data_Bytes(Receive_Command)
-        Loop While Not FT_Status = FT_OK Or Timeout
+        Loop While FT_Status = FT_OK And Timeout
 
-        If Receive_Command(0) <> Result.OK Then
+        If FT_Status <> FT_OK Or Receive_Command(0) <> Result.OK Then
             AddLog("FormatError occured")
             CommLostError("フォーマットが終了しません")
             Return

@@ -7,15 +7,19 @@
  * reported (default 1.01); QDC_FLASH where the boot loader leaves the 64 KiB flash when an
  * update ends; QDC_EMU_SENT where the image received on Set is left; QDC_EMU_WRITE
  * "offset:file" that the emulated RAM adapter writes back after Set; QDC_EMU_OFF set = the
- * adapter is turned off after that. */
+ * adapter is turned off after that; QDC_EMU_SPLIT n = the write-back comes in two USB transfers,
+ * its first n bytes at once and the rest 300 ms later; QDC_READ_FAIL set = every FT_Read fails,
+ * as when the board is unplugged. */
 #include <pthread.h>
 #include <stdio.h>
 #include <stdlib.h>
 #include <string.h>
+#include <time.h>
 
 #define FT_OK 0
 #define FT_INVALID_HANDLE 1
 #define FT_DEVICE_NOT_FOUND 2
+#define FT_IO_ERROR 4
 #define END_MARK "\0\0\0\xff"
 
 enum { IDLE, AFTER_ZERO, MODE_TARGET, MODE_DECISION, WRITE_STREAM, BOOT, BOOT_ARGS,
@@ -27,6 +31,9 @@ static unsigned char *rx;                /* the queue from the board to the prog
 static size_t rx_head, rx_len, rx_cap;
 static unsigned char *stream;            /* a stream being received, up to its end mark */
 static size_t stream_len, stream_cap;
+static unsigned char *late;              /* the later transfer of a split write-back */
+static size_t late_len, late_cap;
+static long long late_at;                /* when it arrives, in ms */
 static unsigned char flash[65536];
 static unsigned char args[2 + 65536];
 static size_t nargs;
@@ -55,6 +62,35 @@ static void push_byte(unsigned char b)
 static void clear_rx(void)
 {
     rx_head = rx_len = 0;
+}
+
+static long long now_ms(void)
+{
+    struct timespec now;
+    clock_gettime(CLOCK_MONOTONIC, &now);
+    return now.tv_sec * 1000LL + now.tv_nsec / 1000000;
+}
+
+/* the later transfer reaches the queue once its time has come */
+static void arrive(void)
+{
+    if (late_len && now_ms() >= late_at) {
+        push(late, late_len);
+        late_len = 0;
+    }
+}
+
+/* holds back what was queued past the first n bytes from start */
+static void split(size_t start, const char *n)
+{
+    size_t keep = start + strtoul(n, NULL, 0);
+    if (keep >= rx_len)
+        return;
+    late_len = rx_len - keep;
+    grow(&late, &late_cap, late_len);
+    memcpy(late, rx + keep, late_len);
+    rx_len = keep;
+    late_at = now_ms() + 300;
 }
 
 /* 1 when the byte completes a stream that ends with the end mark */
@@ -240,8 +276,11 @@ static void take(unsigned char b)
     case EMU_IMAGE:
         if (take_stream(b)) {
             write_file(getenv("QDC_EMU_SENT"), "", 0, stream, stream_len);
+            size = rx_len;
             emulation_write_back();
             push_byte(getenv("QDC_EMU_OFF") ? 7 : 5);
+            if (getenv("QDC_EMU_SPLIT") && rx_len > size + 1)
+                split(size, getenv("QDC_EMU_SPLIT"));
             state = getenv("QDC_EMU_OFF") ? IDLE : EMU;
         }
         break;
@@ -338,6 +377,7 @@ int FT_Write(void *handle, const unsigned char *buffer, unsigned int count, unsi
     if (bitmode == 2) {
         /* the pins that reset the AVR */
         clear_rx();
+        late_len = 0;
         state = IDLE;
     } else {
         for (i = 0; i < count; i++)
@@ -352,6 +392,9 @@ int FT_Read(void *handle, unsigned char *buffer, unsigned int count, unsigned in
     size_t n;
     if (!checked(handle))
         return FT_INVALID_HANDLE;
+    if (getenv("QDC_READ_FAIL"))
+        return done(FT_IO_ERROR);
+    arrive();
     n = rx_len - rx_head < count ? rx_len - rx_head : count;
     memcpy(buffer, rx + rx_head, n);
     rx_head += n;
@@ -365,6 +408,7 @@ int FT_GetQueueStatus(void *handle, unsigned int *queued)
 {
     if (!checked(handle))
         return FT_INVALID_HANDLE;
+    arrive();
     *queued = (unsigned int)(rx_len - rx_head);
     return done(FT_OK);
 }

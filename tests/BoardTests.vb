@@ -107,6 +107,28 @@ Public Class BoardTests
         Assert.False(File.Exists(disk))
     End Sub
 
+    ' The board is unplugged once the job's dialog is answered, while the job waits for its status.
+    <Theory>
+    <InlineData("RD")>
+    <InlineData("WD")>
+    <InlineData("Format")>
+    Public Sub ReadErrorWhileWaitingForTheStatusEndsTheJob(job As String)
+        Disk(SampleRaw())
+        Dim image = Path.Combine(Dir, "image.raw")
+        If job = "WD" Then File.WriteAllBytes(image, SampleRaw())
+        InitBoard("FDS")
+        Dim answer = If(job = "Format", Answers.Press("Yes"), Answers.Pick(image))
+        Dim unplug As Func(Of Form, Boolean) = Function(f)
+                                                   Environment.SetEnvironmentVariable("QDC_READ_FAIL", "1")
+                                                   Return answer(f)
+                                               End Function
+        Using seen = Dialogs(unplug, Answers.Press("OK"))
+            CType(Main.Controls.Find(job, True)(0), Button).PerformClick()
+            Assert.Equal("エラー", seen.Titles(1))
+        End Using
+        AssertButtons(Main.Reset, Main.ConverData)
+    End Sub
+
     <Fact>
     Public Sub ResetRunsWithoutAnError()
         InitBoard("FDS")

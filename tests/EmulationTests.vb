@@ -54,6 +54,20 @@ Public Class EmulationTests
         Assert.Contains("RAM Adapter is turned off", Log)
     End Sub
 
+    <Theory>
+    <InlineData(3)>
+    <InlineData(56)>
+    Public Sub WriteBackInTwoTransfersIsSavedWhole(firstTransfer As Integer)
+        ' The first transfer ends inside the offset (3), or just after the first byte of the end mark (56).
+        Dim written As Byte() = Nothing
+        Dim game = Image(written)
+        Environment.SetEnvironmentVariable("QDC_EMU_SPLIT", firstTransfer.ToString())
+        Environment.SetEnvironmentVariable("QDC_EMU_OFF", "1")
+        InitBoard("FDS")
+        Emulate(Answers.Press(". . ."), Answers.Pick(game), Answers.Press("Set"), Answers.Press("Yes"))
+        Assert.Equal(written, File.ReadAllBytes(game))
+    End Sub
+
     <Fact>
     Public Sub SetWithoutAnImageWarns()
         InitBoard("FDS")

@@ -105,7 +105,7 @@ Public MustInherit Class UiTest
     Protected Sub New()
         Directory.CreateDirectory(Dir)
         Directory.SetCurrentDirectory(Dir)
-        For Each name In {"QDC_DISK", "QDC_FIRMWARE", "QDC_FLASH", "QDC_EMU_SENT", "QDC_EMU_WRITE", "QDC_EMU_OFF"}
+        For Each name In {"QDC_DISK", "QDC_FIRMWARE", "QDC_FLASH", "QDC_EMU_SENT", "QDC_EMU_WRITE", "QDC_EMU_OFF", "QDC_EMU_SPLIT", "QDC_READ_FAIL"}
             Environment.SetEnvironmentVariable(name, Nothing)
         Next
         File.WriteAllText(Path.Combine(Dir, "qdc.ini"), "[qdc]" & vbLf & "dumpFolder=" & Dir & vbLf & "emuFolder=" & Dir & vbLf & "emuFilename=game.raw" & vbLf)
