@@ -19,7 +19,7 @@ Public Class DataConvertForm
     ''' </summary>
     Private OpenFileDialog As New OpenFileDialog
 
-    Private Sub Form4_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Load
+    Private Sub DataConvertForm_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Load
         ' Docks the form just below its owner. Owner must be set before Show, or this line throws.
         Me.Location = New Point(Me.Owner.Location.X, Me.Owner.Location.Y + Me.Owner.Height)
     End Sub

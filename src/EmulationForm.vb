@@ -38,12 +38,12 @@ Public Class EmulationForm
     Public Declare Function GetInputState Lib "user32" () As Long
 
     ''' <summary>
-    ''' Form5を初期化する
+    ''' EmulationFormを初期化する
     ''' </summary>
     ''' <param name="sender"></param>
     ''' <param name="e"></param>
     ''' <remarks></remarks>
-    Private Sub Form5_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
+    Private Sub EmulationForm_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         'ユーザインタフェースを整える
         Me.Location = New Point(Me.Owner.Location.X, Me.Owner.Location.Y + Me.Owner.Height)
         ' CancelAsync in FormClosing and in the EMU_EXIT branch needs cancellation support.
@@ -166,10 +166,10 @@ Public Class EmulationForm
     ''' <summary>
     ''' Formが開かれたらエミュレーションをスタート
     ''' </summary>
-    ''' <param name="ByValsender"></param>
+    ''' <param name="sender"></param>
     ''' <param name="e"></param>
     ''' <remarks></remarks>
-    Private Sub Form5_Shown(ByVal ByValsender As Object, ByVal e As System.EventArgs) Handles Me.Shown
+    Private Sub EmulationForm_Shown(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Shown
         'ユーザインタフェースを整える(fileがからのため)
         change_disk.Enabled = False
         ' Disk change and save stay off until a disk is Set.
@@ -183,7 +183,7 @@ Public Class EmulationForm
     ''' <param name="Sender"></param>
     ''' <param name="e"></param>
     ''' <remarks></remarks>
-    Private Sub Form5_Closing(ByVal Sender As Object, ByVal e As EventArgs) Handles Me.FormClosing
+    Private Sub EmulationForm_Closing(ByVal Sender As Object, ByVal e As EventArgs) Handles Me.FormClosing
         '正常にエミュレータが閉じられるとき、エミュレーションコマンドは処理ずみ
         '正常なキャンセルでは終了信号をROM上のシーケンス上のemuloopに発する。
         'その場合はエミュレータプログラムのスレッドが終了するまではコマンドをこのプログラムが発することになる。
@@ -517,7 +517,7 @@ loop1:
     ''' <param name="sender"></param>
     ''' <param name="e"></param>
     ''' <remarks></remarks>
-    Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles open_file.Click
+    Private Sub open_file_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles open_file.Click
         ' The result is only stored in Send_Command(0); nothing is sent here.
         MainForm.Send_Command(0) = SelectFile()
     End Sub
@@ -529,7 +529,7 @@ loop1:
     ''' <param name="sender"></param>
     ''' <param name="e"></param>
     ''' <remarks></remarks>
-    Private Sub Button2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles change_disk.Click
+    Private Sub change_disk_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles change_disk.Click
         MainForm.AddLog("Disk Change")
         'ひとまずディスク交換のコマンドを送る
         MainForm.Send_Command(0) = 4
@@ -549,7 +549,7 @@ loop1:
     ''' <param name="sender"></param>
     ''' <param name="e"></param>
     ''' <remarks></remarks>
-    Private Sub Button3_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles close_emu.Click
+    Private Sub close_emu_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles close_emu.Click
         '終了した旨を伝える
         Me.Close()
     End Sub
@@ -572,7 +572,7 @@ loop1:
     ''' <param name="sender"></param>
     ''' <param name="e"></param>
     ''' <remarks></remarks>
-    Private Sub Button4_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles set_eject.Click
+    Private Sub set_eject_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles set_eject.Click
         ' The button text is the Set/Eject state, so the designer's initial "Set" and these
         ' strings must match.
         If set_eject.Text = "Set" Then
@@ -622,7 +622,7 @@ loop1:
     ''' <param name="sender"></param>
     ''' <param name="e"></param>
     ''' <remarks></remarks>
-    Private Sub Button5_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles save_file.Click
+    Private Sub save_file_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles save_file.Click
         Dim dlgans As New DialogResult
         dlgans = MessageBox.Show("ファイルを上書き保存しますか？", "質問", MessageBoxButtons.YesNo, MessageBoxIcon.Exclamation, MessageBoxDefaultButton.Button1)
         If dlgans = Windows.Forms.DialogResult.Yes Then
@@ -642,7 +642,7 @@ loop1:
     ''' <param name="sender"></param>
     ''' <param name="e"></param>
     ''' <remarks></remarks>
-    Private Sub Button6_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MakeBlank.Click
+    Private Sub MakeBlank_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MakeBlank.Click
         MainForm.AddLog("Make New Blank Disk image")
         SaveFileDialog.FileName = "BlankDisk.raw"
         If String.IsNullOrEmpty(MainForm.emuFolder) Then

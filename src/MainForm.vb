@@ -115,7 +115,7 @@ Public Class MainForm
     ''' Missing keys fall back to My Documents and "default.raw". Values longer than 255 characters
     ''' are cut to fit the 256-character buffer.
     ''' </summary>
-    Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub MainForm_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Dim filename As String = System.IO.Directory.GetCurrentDirectory & "\qdc.ini"
         If System.IO.File.Exists(filename) Then
             Dim text As New System.Text.StringBuilder(256)
@@ -147,7 +147,7 @@ Public Class MainForm
     ''' <summary>
     ''' The INI file is written on every close and created if it does not exist.
     ''' </summary>
-    Private Sub Form1_Closing(ByVal Sender As Object, ByVal e As System.EventArgs) Handles Me.FormClosing
+    Private Sub MainForm_Closing(ByVal Sender As Object, ByVal e As System.EventArgs) Handles Me.FormClosing
 
         Dim filename As String = System.IO.Directory.GetCurrentDirectory & "\qdc.ini"
         ' The handle is closed whenever Init opened it.
