@@ -62,9 +62,9 @@ Public Class EmulationForm
         '準備ができればDriveEmulation用に切り替わる
         MainForm.AddLog("Drive Emulation Mode selected")
         'コマンドの送信
-        MainForm.Send_Command(0) = 4
+        MainForm.Send_Command(0) = MainForm.EMULATION_MODE
         MainForm.Send_Data_Bytes(MainForm.Send_Command)
-        If D2XX_Unit_NET.FT_Status <> 0 Then
+        If D2XX_Unit_NET.FT_Status <> D2XX_Unit_NET.FT_OK Then
             'USB通信不良
             MainForm.AddLog("SendCommandError occured")
             CommonError("コマンドを送信できません")
@@ -73,7 +73,7 @@ Public Class EmulationForm
         End If
         '受信ユニットの依頼を送信
         MainForm.Receive_Data_Bytes(MainForm.Receive_Command)
-        If D2XX_Unit_NET.FT_Status <> 0 Then
+        If D2XX_Unit_NET.FT_Status <> D2XX_Unit_NET.FT_OK Then
             'USB通信不良
             MainForm.AddLog("ReceiveCommandError occured")
             CommonError("コマンドを受信できません")
@@ -81,7 +81,7 @@ Public Class EmulationForm
             Exit Sub
         End If
         ' The first reply byte must be 0 for the unit to accept the mode.
-        If Not MainForm.Receive_Command(0) = 0 Then
+        If Not MainForm.Receive_Command(0) = MainForm.Result.OK Then
             '受信ユニットの使用を拒否した
             MainForm.AddLog("Command rejected")
             CommonError("コマンドが拒否されました")
@@ -96,7 +96,7 @@ Public Class EmulationForm
             Exit Sub
         End If
         MainForm.Receive_Data_Bytes(MainForm.Receive_Command)
-        If D2XX_Unit_NET.FT_Status <> 0 Then
+        If D2XX_Unit_NET.FT_Status <> D2XX_Unit_NET.FT_OK Then
             'USB通信不良
             MainForm.AddLog("ReceiveCommandError occured")
             CommonError("コマンドを受信できません")
@@ -122,7 +122,7 @@ Public Class EmulationForm
                 MainForm.Send_Command(0) = 1
             End If
             MainForm.Send_Data_Bytes(MainForm.Send_Command)
-            If D2XX_Unit_NET.FT_Status <> 0 Then
+            If D2XX_Unit_NET.FT_Status <> D2XX_Unit_NET.FT_OK Then
                 'USB通信不良
                 MainForm.AddLog("SendCommandError occured")
                 CommonError("コマンドを送信できません")
@@ -137,7 +137,7 @@ Public Class EmulationForm
                 Exit Sub
             End If
             MainForm.Receive_Data_Bytes(MainForm.Receive_Command)
-            If D2XX_Unit_NET.FT_Status <> 0 Then
+            If D2XX_Unit_NET.FT_Status <> D2XX_Unit_NET.FT_OK Then
                 'USB通信不良
                 MainForm.AddLog("ReceiveCommandError occured")
                 CommonError("コマンドを受信できません")
@@ -153,15 +153,15 @@ Public Class EmulationForm
         End While
         'エミュレーションターゲットの設定
         MainForm.Send_Command(0) = MainForm.Target
-        ' The Target byte is sent last. Target 0 also picks the FDS sizes in MakeBlank.
+        ' The Target byte is sent last. FDS also picks the FDS sizes in MakeBlank.
         MainForm.Send_Data_Bytes(MainForm.Send_Command)
-        If D2XX_Unit_NET.FT_Status <> 0 Then
+        If D2XX_Unit_NET.FT_Status <> D2XX_Unit_NET.FT_OK Then
             MainForm.AddLog("SendCommandError")
             CommonError("送信できません")
             Me.Close()
             Exit Sub
         End If
-        MainForm.Send_Command(0) = 7
+        MainForm.Send_Command(0) = EMU_EXIT
     End Sub
     ''' <summary>
     ''' Formが開かれたらエミュレーションをスタート
@@ -206,9 +206,9 @@ Public Class EmulationForm
             End If
         End If
         'ターゲットマシンに終了指令を送りその後バックグランドスレッドを中止
-        MainForm.Send_Command(0) = 7
+        MainForm.Send_Command(0) = EMU_EXIT
         MainForm.Send_Data_Bytes(MainForm.Send_Command)
-        If D2XX_Unit_NET.FT_Status <> 0 Then
+        If D2XX_Unit_NET.FT_Status <> D2XX_Unit_NET.FT_OK Then
             MainForm.AddLog("SendCommandError")
             CommonError("送信できません")
             Exit Sub
@@ -234,7 +234,7 @@ loop1:
                 Case WAIT
                     'Waitコマンドを受け取ったとき
                     D2XX_Unit_NET.FT_Status = D2XX_Unit_NET.FT_Purge(D2XX_Unit_NET.FT_Handle, D2XX_Unit_NET.FT_PURGE_TX)
-                    If D2XX_Unit_NET.FT_Status <> 0 Then
+                    If D2XX_Unit_NET.FT_Status <> D2XX_Unit_NET.FT_OK Then
                         'USB通信不良
                         MainForm.AddLog("Device Purge Failed")
                         CommonError("Purgeできません")
@@ -341,7 +341,7 @@ loop1:
 
                 'キューの破棄
                 D2XX_Unit_NET.FT_Status = D2XX_Unit_NET.FT_Purge(D2XX_Unit_NET.FT_Handle, D2XX_Unit_NET.FT_PURGE_TX)
-                If D2XX_Unit_NET.FT_Status <> 0 Then
+                If D2XX_Unit_NET.FT_Status <> D2XX_Unit_NET.FT_OK Then
                     'USB通信不良
                     MainForm.AddLog("Device Purge Failed")
                     CommonError("Purgeできません")
@@ -351,7 +351,7 @@ loop1:
                 CheckRxBuffer()
                 Exit Sub
             End If
-            If D2XX_Unit_NET.FT_Status <> 0 Then
+            If D2XX_Unit_NET.FT_Status <> D2XX_Unit_NET.FT_OK Then
                 'USB通信不良
                 MainForm.AddLog("Send Data Error")
                 CommonError("データを送信できません")
@@ -375,7 +375,7 @@ loop1:
         D2XX_Unit_NET.FT_RxQ_Bytes = 0
         Do
             D2XX_Unit_NET.FT_Status = D2XX_Unit_NET.FT_GetQueueStatus(D2XX_Unit_NET.FT_Handle, D2XX_Unit_NET.FT_RxQ_Bytes)
-            If D2XX_Unit_NET.FT_Status <> 0 Then
+            If D2XX_Unit_NET.FT_Status <> D2XX_Unit_NET.FT_OK Then
                 'USB通信不良 (the log and the form belong to the UI thread)
                 Me.Invoke(Sub() MainForm.AddLog("OpenByIndex Failed"))
                 Me.Invoke(Sub() CommonError("OpenByIndexでデバイスを開けません"))
@@ -450,8 +450,8 @@ loop1:
         OpenFileDialog.CheckFileExists = True
         OpenFileDialog.CheckPathExists = True
         Try
-            ' Returns 2 (FILE_OPEN) whenever an image is held, new or kept, and 7 (EMU_EXIT) when
-            ' none is. A bad file, a cancelled dialog or an exception keeps the earlier image.
+            ' Returns FILE_OPEN whenever an image is held, new or kept, and EMU_EXIT when none is.
+            ' A bad file, a cancelled dialog or an exception keeps the earlier image.
             ' is_file_modified is cleared on every path, so a declined save is not asked again.
             If OpenFileDialog.ShowDialog() = Windows.Forms.DialogResult.OK Then
                 'ファイルチェックサムの確認
@@ -469,7 +469,7 @@ loop1:
                     Me.Refresh()
                     is_file_opened = True
                     is_file_modified = False
-                    Return 2
+                    Return FILE_OPEN
                 Else
                     'ファイルは不正だがイメージはそのまま
                     MainForm.AddLog("File is incorrect")
@@ -477,33 +477,33 @@ loop1:
                     If IsNothing(emu_data.filename) = True Then
                         is_file_opened = False
                         is_file_modified = False
-                        Return 7   'Commandが未定
+                        Return EMU_EXIT   'Commandが未定
                     Else
                         is_file_opened = True
                         is_file_modified = False
-                        Return 2
+                        Return FILE_OPEN
                     End If
                 End If
             Else
                 If IsNothing(emu_data.filename) = True Then
                     is_file_opened = False
                     is_file_modified = False
-                    Return 7 'Commandが未定
+                    Return EMU_EXIT 'Commandが未定
                 Else
                     is_file_opened = True
                     is_file_modified = False
-                    Return 2
+                    Return FILE_OPEN
                 End If
             End If
         Catch
             If IsNothing(emu_data.filename) = True Then
                 is_file_opened = False
                 is_file_modified = False
-                Return 7 'Commandが未定
+                Return EMU_EXIT 'Commandが未定
             Else
                 is_file_opened = True
                 is_file_modified = False
-                Return 2
+                Return FILE_OPEN
             End If
         End Try
     End Function
@@ -532,9 +532,9 @@ loop1:
     Private Sub change_disk_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles change_disk.Click
         MainForm.AddLog("Disk Change")
         'ひとまずディスク交換のコマンドを送る
-        MainForm.Send_Command(0) = 4
+        MainForm.Send_Command(0) = DISK_CHANGE
         MainForm.Send_Data_Bytes(MainForm.Send_Command)
-        If D2XX_Unit_NET.FT_Status <> 0 Then
+        If D2XX_Unit_NET.FT_Status <> D2XX_Unit_NET.FT_OK Then
             'USB通信不良
             MainForm.AddLog("SendCommandError occured")
             CommonError("コマンドを送信できません")
@@ -585,9 +585,9 @@ loop1:
             save_file.Enabled = True
             MainForm.AddLog("Set Disk")
             'Setならフレーム送信中にドライブコマンドを送って
-            MainForm.Send_Command(0) = 8
+            MainForm.Send_Command(0) = SET_DISK
             MainForm.Send_Data_Bytes(MainForm.Send_Command)
-            If D2XX_Unit_NET.FT_Status <> 0 Then
+            If D2XX_Unit_NET.FT_Status <> D2XX_Unit_NET.FT_OK Then
                 'USB通信不良
                 MainForm.AddLog("SendCommandError occured")
                 CommonError("コマンドを送信できません")
@@ -599,9 +599,9 @@ loop1:
         ElseIf set_eject.Text = "Eject" Then
             'EjectならDiskEjectコマンドを送る
             MainForm.AddLog("Eject Disk")
-            MainForm.Send_Command(0) = 9
+            MainForm.Send_Command(0) = EJECT_DISK
             MainForm.Send_Data_Bytes(MainForm.Send_Command)
-            If D2XX_Unit_NET.FT_Status <> 0 Then
+            If D2XX_Unit_NET.FT_Status <> D2XX_Unit_NET.FT_OK Then
                 'USB通信不良
                 MainForm.AddLog("SendCommandError occured")
                 CommonError("コマンドを送信できません")
@@ -670,8 +670,8 @@ loop1:
                 Dim data() As Byte
                 Dim tdr As Byte
                 Dim per As Double
-                ' Target 0 uses the FDS time and frame count; every other value uses the MZ ones.
-                If MainForm.Target = 0 Then
+                ' FDS uses the FDS time and frame count; every other value uses the MZ ones.
+                If MainForm.Target = MainForm.FDS Then
                     'FDSの場合
                     per = FDS_DiskTime
                     tdr = FDS_1F_Count
@@ -716,7 +716,7 @@ loop1:
 
         '通信ポートのコマンドを常にモニタリング RX Queue Status
         D2XX_Unit_NET.FT_Status = D2XX_Unit_NET.FT_GetQueueStatus(D2XX_Unit_NET.FT_Handle, D2XX_Unit_NET.FT_RxQ_Bytes)
-        If D2XX_Unit_NET.FT_Status <> 0 Then
+        If D2XX_Unit_NET.FT_Status <> D2XX_Unit_NET.FT_OK Then
             'USB通信不良
             MainForm.AddLog("Send Data Error")
             CommonError("データを送信できません")
@@ -726,7 +726,7 @@ loop1:
             'RxEmuバッファのデータ数RX_Status.RxByteデータを取り出す
             Dim RxTemp(0 To D2XX_Unit_NET.FT_RxQ_Bytes - 1) As Byte
             MainForm.Receive_Data_Bytes(RxTemp)
-            If D2XX_Unit_NET.FT_Status <> 0 Then
+            If D2XX_Unit_NET.FT_Status <> D2XX_Unit_NET.FT_OK Then
                 'USB通信不良
                 MainForm.AddLog("Cannot get data")
                 CommonError("データがありません")
@@ -799,7 +799,7 @@ loop1:
     ''' than one transfer. False when the device fails first.
     ''' </summary>
     Private Function WaitRxBuffer(ByVal count As Integer) As Boolean
-        Do While RxBuffer.Count < count And D2XX_Unit_NET.FT_Status = 0
+        Do While RxBuffer.Count < count And D2XX_Unit_NET.FT_Status = D2XX_Unit_NET.FT_OK
             CheckRxBuffer()
         Loop
         Return RxBuffer.Count >= count

@@ -20,8 +20,8 @@ Public Class MainForm
         Emulation
     End Enum
     ''' <summary>
-    ''' The numeric values matter: ReceiveCommand returns them and ReceiveError tests 1, 2 and 3
-    ''' directly, so the order must not change.
+    ''' The numeric values matter: ReceiveCommand returns them as bytes and the controller's status
+    ''' byte is compared with OK, so the order must not change.
     ''' </summary>
     Public Enum Result As Byte
         OK
@@ -1587,19 +1587,19 @@ _endUpFW:
     End Function
 
     ''' <summary>
-    ''' The codes match the Result values StatusError, Reject and Timeout. 0 and any other value are
+    ''' Shows the error for StatusError, Reject and Timeout; Result.OK and any other value are
     ''' ignored.
     ''' </summary>
     Private Sub ReceiveError(ErrorCode As Byte)
-        If ErrorCode = 1 Then
+        If ErrorCode = Result.StatusError Then
             AddLog("ReceiveCommandError occured")
             CommLostError("コマンドを受信できません")
             Exit Sub
-        ElseIf ErrorCode = 2 Then
+        ElseIf ErrorCode = Result.Reject Then
             AddLog("Command rejected")
             CommLostError("コマンドが拒否されました")
             Exit Sub
-        ElseIf ErrorCode = 3 Then
+        ElseIf ErrorCode = Result.Timeout Then
             AddLog("Timeout occured")
             CommLostError("タイムアウトしました")
             Exit Sub
