@@ -35,8 +35,6 @@ Public Class EmulationForm
     Private Const MZ_1F_Count As Integer = 26
     Private Const FDS_1F_Count As Integer = 27
 
-    Public Declare Function GetInputState Lib "user32" () As Long
-
     ''' <summary>
     ''' EmulationFormを初期化する
     ''' </summary>
@@ -371,7 +369,6 @@ loop1:
     ''' <param name="e"></param>
     ''' <remarks></remarks>
     Private Sub BackgroundWorker1_DoWork(ByVal sender As System.Object, ByVal e As System.ComponentModel.DoWorkEventArgs) Handles BackgroundWorker1.DoWork
-        Dim worker As System.ComponentModel.BackgroundWorker = CType(sender, System.ComponentModel.BackgroundWorker)
         D2XX_Unit_NET.FT_RxQ_Bytes = 0
         Do
             D2XX_Unit_NET.FT_Status = D2XX_Unit_NET.FT_GetQueueStatus(D2XX_Unit_NET.FT_Handle, D2XX_Unit_NET.FT_RxQ_Bytes)
@@ -683,7 +680,7 @@ loop1:
                 ' The bound is (per*1e9 \ (tdr*400)) + 8, and ReDim takes an upper bound, so the
                 ' image is one byte longer than that. FDS: 6e9 \ 10800 = 555555, bound 555563,
                 ' 555564 bytes. MZ: 5.8e9 \ 10400 = 557692, bound 557700, 557701 bytes.
-                ReDim data((((CLng(per * 1000000000) \ (tdr * 400)) + 8) \ 1))
+                ReDim data((CLng(per * 1000000000) \ (tdr * 400)) + 8)
                 ' Bytes 0-3 and the last four stay zero, and every byte between is tdr-1 (26 for
                 ' FDS, 25 for MZ). The four zero bytes at the head are what SendingData and
                 ' WriteFileNew skip.

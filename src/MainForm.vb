@@ -120,13 +120,13 @@ Public Class MainForm
         If System.IO.File.Exists(filename) Then
             Dim text As New System.Text.StringBuilder(256)
             Dim dirFolder As String = System.Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments)
-            Dim Size As UInteger = GetPrivateProfileString("qdc", "dumpFolder", dirFolder, text, text.Capacity, filename)
+            GetPrivateProfileString("qdc", "dumpFolder", dirFolder, text, text.Capacity, filename)
             dumpFolder = text.ToString
 
-            Size = GetPrivateProfileString("qdc", "emuFolder", dirFolder, text, text.Capacity, filename)
+            GetPrivateProfileString("qdc", "emuFolder", dirFolder, text, text.Capacity, filename)
             emuFolder = text.ToString
 
-            Size = GetPrivateProfileString("qdc", "emuFilename", "default.raw", text, text.Capacity, filename)
+            GetPrivateProfileString("qdc", "emuFilename", "default.raw", text, text.Capacity, filename)
             emuFilename = text.ToString
             ' dumpFilename is never read from or saved to the INI file.
             dumpFilename = "default.raw"
@@ -157,10 +157,9 @@ Public Class MainForm
                 AddLog("Closed FT232H")
             End If
         End If
-        Dim status As UInteger
-        status = WritePrivateProfileString("qdc", "dumpFolder", dumpFolder, filename)
-        status = WritePrivateProfileString("qdc", "emuFolder", emuFolder, filename)
-        status = WritePrivateProfileString("qdc", "emuFilename", emuFilename, filename)
+        WritePrivateProfileString("qdc", "dumpFolder", dumpFolder, filename)
+        WritePrivateProfileString("qdc", "emuFolder", emuFolder, filename)
+        WritePrivateProfileString("qdc", "emuFilename", emuFilename, filename)
         AddLog("Bye")
         Sleep(1000)
         ' This closes the log window too, as it is an owned form.
@@ -898,8 +897,8 @@ _endUpFW:
         End If
 
         ' The address goes out as two bytes, big-endian; 0x1F80 is sent as 0x1F, 0x80.
-        AddressBuffer(0) = CInt(Address \ 256)
-        AddressBuffer(1) = CInt(Address Mod 256)
+        AddressBuffer(0) = Address \ 256
+        AddressBuffer(1) = Address Mod 256
         Send_Data_Bytes(AddressBuffer)
         If FT_Status <> FT_OK Then
             AddLog("SendAddressError occured")
@@ -944,8 +943,8 @@ _endUpFW:
         End If
 
         ' The size uses the same byte order; a full block of 128 is sent as 0x00, 0x80.
-        SizeBuffer(0) = CInt(DataSize \ 256)
-        SizeBuffer(1) = CInt(DataSize Mod 256)
+        SizeBuffer(0) = DataSize \ 256
+        SizeBuffer(1) = DataSize Mod 256
         Send_Data_Bytes(SizeBuffer)
         If FT_Status <> FT_OK Then
             AddLog("SendSizeError occured")
@@ -1002,8 +1001,8 @@ _endUpFW:
             Return 1
         End If
 
-        AddressBuffer(0) = CInt(Address \ 256)
-        AddressBuffer(1) = CInt(Address Mod 256)
+        AddressBuffer(0) = Address \ 256
+        AddressBuffer(1) = Address Mod 256
         Send_Data_Bytes(AddressBuffer)
         If FT_Status <> FT_OK Then
             AddLog("SendAddressError occured")
@@ -1047,8 +1046,8 @@ _endUpFW:
             Return 1
         End If
 
-        SizeBuffer(0) = CInt(DataSize \ 256)
-        SizeBuffer(1) = CInt(DataSize Mod 256)
+        SizeBuffer(0) = DataSize \ 256
+        SizeBuffer(1) = DataSize Mod 256
         Send_Data_Bytes(SizeBuffer)
         If FT_Status <> FT_OK Then
             AddLog("SendSizeError occured")
