@@ -399,7 +399,7 @@ Public Class DataConvertForm
     ''' header below.
     ''' </summary>
     Private Sub SplitFDS_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles SplitFDS.Click
-        Dim fdsbin As Byte(), splitfds As Byte(), sVol As Byte(), fn As String, fnSaveolder As String, fnSaveName As String, sfn As String
+        Dim fdsbin As Byte(), splitfds As Byte(), sVol As Byte(), fn As String, fnSaveFolder As String, fnSaveName As String, sfn As String
         Dim i As Integer
         ' Byte 4 is 1 here because every output holds one side.
         fdsbin = New Byte(15) {&H46, &H44, &H53, &H1A, _
@@ -444,7 +444,7 @@ Public Class DataConvertForm
             End If
             '情報の取得
             fnSaveName = Path.GetFileNameWithoutExtension(fn)
-            fnSaveolder = Path.GetDirectoryName(fn)
+            fnSaveFolder = Path.GetDirectoryName(fn)
 
             sfn = Nothing
             ' The buffer is 65516 bytes: 16 for the header plus 65500 for one side. Each pass
@@ -464,7 +464,7 @@ Public Class DataConvertForm
 
                 ' Output names follow the same disk/side pattern as the merge dialog titles, for
                 ' example name(Disk1SideA).FDS. An existing file with that name is overwritten.
-                sfn = fnSaveolder & "\" & fnSaveName & "(Disk" & i \ 2 + 1 & "Side" & Chr(&H41 + i Mod 2) & ").FDS"
+                sfn = fnSaveFolder & "\" & fnSaveName & "(Disk" & i \ 2 + 1 & "Side" & Chr(&H41 + i Mod 2) & ").FDS"
                 File.WriteAllBytes(sfn, splitfds)
             Next
         Next

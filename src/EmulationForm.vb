@@ -306,9 +306,9 @@ loop1:
         ' Image data starts at offset 4; the first four bytes are never sent.
         emu_data.pointer += 4       '先頭をあける
         MainForm.Timeout = False
-        Dim last As Boolean = True
+        Dim more As Boolean = True
         D2XX_Unit_NET.Sleep(200)
-        While last
+        While more
             'データ到着が切れるまで送信
             Dim senddata As Integer
             ' Data goes out in 1024-byte pieces, and the rest goes in a last piece. A 555564-byte
@@ -318,7 +318,7 @@ loop1:
                 senddata = &H400
             Else
                 senddata = emu_data.data.Length - emu_data.pointer
-                last = False
+                more = False
             End If
             ' Reached when the image has no bytes past the head.
             If senddata <= 0 Then

@@ -190,20 +190,20 @@ Public Class MainForm
             Return
         End If
         AddLog("Found" & FT_Device_Count & "FTDI devices.")
-        Dim FT232H_Positon As Integer = 0
+        Dim FT232H_Position As Integer = 0
         Dim device_found As Boolean = False
-        ' Uses the first device whose description is exactly "FDS_CTRL". FT232H_Positon stays at
+        ' Uses the first device whose description is exactly "FDS_CTRL". FT232H_Position stays at
         ' its index for FT_OpenByIndex.
-        Do While FT232H_Positon < FT_Device_Count And Not device_found
+        Do While FT232H_Position < FT_Device_Count And Not device_found
             Dim FTDI_DeviceDescription As String = Space(64)
             Dim FTDI_DeviceSerialNumber As String = Space(64)
-            FT_Status = FT_GetDeviceString(FT232H_Positon, FTDI_DeviceDescription, &H40000002)
+            FT_Status = FT_GetDeviceString(FT232H_Position, FTDI_DeviceDescription, &H40000002)
             If FT_Status <> FT_OK Then
                 AddLog("Can't Get DeviceString")
                 CommLostError("DeviceStringが所得できません")
                 Return
             End If
-            FT_Status = FT_GetDeviceString(FT232H_Positon, FTDI_DeviceSerialNumber, &H40000001)
+            FT_Status = FT_GetDeviceString(FT232H_Position, FTDI_DeviceSerialNumber, &H40000001)
             If FT_Status <> FT_OK Then
                 AddLog("Can't Get DeviceSerialNumber")
                 CommLostError("DeviceSerialNumberが所得できません")
@@ -220,7 +220,7 @@ Public Class MainForm
                 AddLog("Device Serial Number is " & FT_Serial_Number)
                 device_found = True
             Else
-                FT232H_Positon += 1
+                FT232H_Position += 1
             End If
         Loop
         If device_found = False Then
@@ -231,7 +231,7 @@ Public Class MainForm
 
         ' A handle left open by an Init that failed is closed before the device is opened again.
         If FT_Handle <> IntPtr.Zero Then FT_Close(FT_Handle)
-        FT_Status = FT_OpenByIndex(FT232H_Positon, FT_Handle)
+        FT_Status = FT_OpenByIndex(FT232H_Position, FT_Handle)
         If FT_Status <> FT_OK Then
             AddLog("OpenByIndex Failed")
             CommLostError("OpenByIndexでデバイスを開けません")
@@ -557,7 +557,7 @@ Public Class MainForm
 
         Dim cmdsize As Integer = 0
         Dim readsize As Byte
-        Dim hexsize As Integer
+        Dim hexsum As Integer
         Dim hextype As Byte
         Dim X As Integer
         Dim chksum As Boolean = False
@@ -565,18 +565,18 @@ Public Class MainForm
         For Each txt In txts
             readsize = 0
             hextype = 0
-            hexsize = 0
+            hexsum = 0
             X = 0
             If (txt.Substring(X, 1) = ":") Then
                 X += 1
                 readsize = Convert.ToByte(txt.Substring(X, 2), 16)
-                ' hexsize is the running byte sum of the whole record: length, both address bytes,
+                ' hexsum is the running byte sum of the whole record: length, both address bytes,
                 ' type, data and finally the checksum.
-                hexsize += readsize
+                hexsum += readsize
                 X += 2
-                hexsize += Convert.ToByte(txt.Substring(X, 2), 16)
+                hexsum += Convert.ToByte(txt.Substring(X, 2), 16)
                 X += 2
-                hexsize += Convert.ToByte(txt.Substring(X, 2), 16)
+                hexsum += Convert.ToByte(txt.Substring(X, 2), 16)
                 X += 2
                 hextype = Convert.ToByte(txt.Substring(X, 2), 16)
                 X += 2
@@ -587,14 +587,14 @@ Public Class MainForm
                 Else
                     Dim hexdata(readsize - 1) As Byte
                     For j As Integer = 0 To readsize - 1
-                        hexsize += Convert.ToByte(txt.Substring(X, 2), 16)
+                        hexsum += Convert.ToByte(txt.Substring(X, 2), 16)
                         X += 2
                     Next
-                    hexsize += Convert.ToByte(txt.Substring(X, 2), 16)
+                    hexsum += Convert.ToByte(txt.Substring(X, 2), 16)
                     ' The record's own checksum byte is added last, so a correct record sums to a
                     ' multiple of 256. Example ":0300300002337A1E": 03+00+30+00+02+33+7A+1E =
                     ' 0x100, and 256 Mod 256 = 0. The first bad record ends the scan.
-                    If hexsize Mod 256 = 0 Then
+                    If hexsum Mod 256 = 0 Then
                         chksum = True
                     Else
                         chksum = False
